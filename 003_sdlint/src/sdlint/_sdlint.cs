@@ -1,6 +1,7 @@
 namespace sdlint
 {
 using System;
+using ConsoleColor = global::ConsoleColor;
 using System.Xml;
 using System.Collections;
 using System.Text.RegularExpressions;
@@ -355,13 +356,13 @@ class _sdlint
                     XmlAttributeCollection attrs = node.Attributes;
 
                     AliasMap.AMN amn = new AliasMap.AMN();
-                    amn.lcid = 0;
+                    amn.lcid = -1;
                     if (attrs != null)
                         foreach (XmlAttribute attr in attrs)
                         {
                             // The attribute name must be exactly "lcid" in lower case. The value
-                            // "*" maps to 0, which is the same value used when the attribute is
-                            // absent.
+                            // "*" maps to 0; without the attribute lcid stays -1 and is reported
+                            // below.
                             if (String.Compare(attr.LocalName, "lcid", false) == 0)
                             {
                                 if (attr.Value == "*")
@@ -1285,7 +1286,7 @@ class _sdlint
                         if (!fFound)
                         {
                             fResult = false;
-                            m_cr.Error(mp.mpv.sLocator, "Application element value '{0}' illegal.  Must be one of {{ {1} }}", mpv.oValue, sAll);
+                            m_cr.Error(mpv.sLocator, "Application element value '{0}' illegal.  Must be one of {{ {1} }}", mpv.oValue, sAll);
                         }
                     }
                 else
