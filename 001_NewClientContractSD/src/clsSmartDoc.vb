@@ -42,6 +42,37 @@ Public Class clsSmartDoc
     Dim iCustomerSelected As Integer    'Save the customers selected by the user
 
 #Region "Smart Document Interface Members"
+    Public Sub SmartDocInitialize(ByVal ApplicationName As String, ByVal Document As Object, ByVal SolutionPath As String, ByVal SolutionRegKeyRoot As String) Implements ISmartDocument.SmartDocInitialize
+        ' Word calls this once for the document, before it asks for the pane
+        Dim oCustomerReader As New System.Xml.Serialization.XmlSerializer(GetType(Customer()))
+        Dim oCustomerFile As System.IO.StreamReader
+        Dim location As System.Xml.XmlNode
+
+        'Hook the events of the Word application that holds the document
+        oWord = Document.Application
+
+        'Article library; its locations are relative to the solution folder
+        oXMLArticles = New XmlDocument
+        oXMLArticles.Load(System.IO.Path.Combine(SolutionPath, "articles.xml"))
+        For Each location In oXMLArticles.SelectNodes("//location")
+            location.InnerText = System.IO.Path.GetFullPath(System.IO.Path.Combine(SolutionPath, location.InnerText))
+        Next
+
+        'General and industry definitions library
+        oXMLDefinitions = New XmlDocument
+        oXMLDefinitions.Load(System.IO.Path.Combine(SolutionPath, "definitions.xml"))
+
+        'Customer list
+        oCustomerFile = New System.IO.StreamReader(System.IO.Path.Combine(SolutionPath, "customers.xml"))
+        customers = New ArrayList(CType(oCustomerReader.Deserialize(oCustomerFile), Customer()))
+        oCustomerFile.Close()
+
+        'No article is picked yet
+        strArticleDocFragName = ""
+        iArticleSelected = -1
+    End Sub
+
+
     ''' <summary>
     ''' Type IDs are 1 to 5; this count must match the cases in SmartDocXmlTypeName and
     ''' SmartDocXmlTypeCaption.
@@ -317,6 +348,47 @@ Public Class clsSmartDoc
                                      "</body>" & _
                             "</html>"
         End Select
+    End Sub
+
+
+    Public Sub PopulateImage(ByVal ControlID As Integer, ByVal ApplicationName As String, ByVal LocaleID As Integer, ByVal Text As String, ByVal Xml As String, ByVal Target As Object, ByVal Props As Microsoft.Office.Interop.SmartTag.ISmartDocProperties, ByRef ImageSrc As String) Implements ISmartDocument.PopulateImage
+        ' 401 is the blank spacer of the contract pane; it shows no image
+    End Sub
+
+
+    Public Sub PopulateListOrComboContent(ByVal ControlID As Integer, ByVal ApplicationName As String, ByVal LocaleID As Integer, ByVal Text As String, ByVal Xml As String, ByVal Target As Object, ByVal Props As Microsoft.Office.Interop.SmartTag.ISmartDocProperties, ByRef List As System.Array, ByRef Count As Integer, ByRef InitialSelected As Integer) Implements ISmartDocument.PopulateListOrComboContent
+        ' Fill the combos; List is 1-based
+        Dim xmlNodeList1 As XmlNodeList = Nothing
+        Dim i As Integer
+
+        Select Case ControlID
+            Case 1
+                'Customer list, each shown by its name
+                For i = 0 To customers.Count - 1
+                    List.SetValue(customers.Item(i).ToString(), i + 1)
+                Next
+                Count = customers.Count
+                InitialSelected = iCustomerSelected
+            Case 101
+                'Article names from the article library
+                xmlNodeList1 = oXMLArticles.SelectNodes("//article/name")
+                InitialSelected = iArticleSelected
+            Case 201
+                'General terms from the definitions library
+                xmlNodeList1 = oXMLDefinitions.SelectNodes("//general/term/name")
+                InitialSelected = iGeneralDefinitionSelected
+            Case 202
+                'Industry terms from the definitions library
+                xmlNodeList1 = oXMLDefinitions.SelectNodes("//industry/term/name")
+                InitialSelected = iIndustryDefinitionSelected
+        End Select
+
+        If Not (xmlNodeList1 Is Nothing) Then
+            For i = 0 To xmlNodeList1.Count - 1
+                List.SetValue(xmlNodeList1.Item(i).InnerText, i + 1)
+            Next
+            Count = xmlNodeList1.Count
+        End If
     End Sub
 
 
