@@ -18,6 +18,7 @@ Public Class WordHost
     Public ReadOnly Handler As ISmartDocument = New clsSmartDoc
     Private ReadOnly Output As TextWriter
     Private ReadOnly PrefixMapping As String
+    Private ReadOnly TypeNames As New List(Of String)
 
     Public Shared Sub Main(ByVal args As String())
         If args.Length < 2 Then
@@ -34,7 +35,10 @@ Public Class WordHost
         Document = Word.OpenDocument(DocumentPath, Path.Combine(SolutionPath, "pharmacontract.xsd"))
         AddHandler Document.SmartDocument.PaneRefresh, AddressOf Pane
         Handler.SmartDocInitialize(APPLICATION_NAME, Document, SolutionPath, "")
-        PrefixMapping = "xmlns:c='" & Handler.SmartDocXmlTypeName(1).Split("#"c)(0) & "'"
+        For TypeID As Integer = 1 To Handler.SmartDocXmlTypeCount
+            TypeNames.Add(Handler.SmartDocXmlTypeName(TypeID))
+        Next
+        PrefixMapping = "xmlns:c='" & TypeNames(0).Split("#"c)(0) & "'"
     End Sub
 
     ''' <summary>Runs the actions in order; an XPATH that is left out means the first element of the control's type.</summary>
@@ -68,11 +72,7 @@ Public Class WordHost
 
     ''' <summary>Prints the pane: each element of the handler's types in document order, and its controls.</summary>
     Public Sub Pane()
-        Dim TypeNames As New List(Of String)
-        For TypeID As Integer = 1 To Handler.SmartDocXmlTypeCount
-            TypeNames.Add(Handler.SmartDocXmlTypeName(TypeID))
-        Next
-        Dim Nodes As XMLNodes = Document.SelectNodes(String.Join(" | ", TypeNames.Select(Function(Name) "//c:" & Name.Split("#"c)(1))), PrefixMapping)
+        Dim Nodes As XMLNodes = Document.SelectNodes(String.Join(" | ", TypeNames.Select(AddressOf ElementXPath)), PrefixMapping)
         For i As Integer = 1 To Nodes.Count
             Dim Node As XMLNode = Nodes.Item(i)
             Dim TypeID As Integer = TypeNames.FindIndex(Function(Name) Name.EndsWith("#" & Node.BaseName)) + 1
@@ -144,14 +144,18 @@ Public Class WordHost
     ''' <summary>The element at XPath, else the first element of the control's type.</summary>
     Public Function Target(ByVal ID As Integer, Optional ByVal XPath As String = Nothing) As XMLNode
         If XPath Is Nothing Then
-            For TypeID As Integer = 1 To Handler.SmartDocXmlTypeCount
-                Dim Name As String = Handler.SmartDocXmlTypeName(TypeID)
+            For Each Name As String In TypeNames
                 For Index As Integer = 1 To Handler.ControlCount(Name)
-                    If Handler.ControlID(Name, Index) = ID Then XPath = "//c:" & Name.Split("#"c)(1)
+                    If Handler.ControlID(Name, Index) = ID Then XPath = ElementXPath(Name)
                 Next
             Next
         End If
         Return Document.SelectSingleNode(XPath, PrefixMapping)
+    End Function
+
+    ''' <summary>"//c:name" for a type name "namespace#name".</summary>
+    Private Shared Function ElementXPath(ByVal TypeName As String) As String
+        Return "//c:" & TypeName.Split("#"c)(1)
     End Function
 
     ''' <summary>Prints the document and each node's validation error, then quits Word.</summary>
