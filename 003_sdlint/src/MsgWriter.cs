@@ -14,8 +14,9 @@ public class MsgWriter
 
 		int n=0;
 		int c=sBody.Length;
-		// Characters per body line. For example, Left 0, Right 79 and indent 10 give 68.
-		int nChars=ConsoleEx.ScreenSize.Right-ConsoleEx.ScreenSize.Left-nIndent-1;
+		// Characters per body line, at least 2 so that each line moves on. For example, Left 0,
+		// Right 79 and indent 10 give 68.
+		int nChars=Math.Max(2, ConsoleEx.ScreenSize.Right-ConsoleEx.ScreenSize.Left-nIndent-1);
 		int j;
 		while(n+nChars < c)
 		{

@@ -10,7 +10,7 @@ namespace SdlintTests
         {
             using (var sdlint = new Sdlint())
             {
-                sdlint.Write("good.xml", Sdlint.Manifest(Sdlint.Solution("smartDocument")));
+                sdlint.Write("good.xml", Sdlint.Manifest("<!-- first --><!-- second -->" + Sdlint.Solution("smartDocument")));
                 sdlint.Write("bad.xml", "<manifest xmlns=\"http://schemas.microsoft.com/office/xmlexpansionpacks/2003\"><version>1.x</version>" +
                     Sdlint.Solution("other", "") + "</manifest>");
 
@@ -22,7 +22,7 @@ namespace SdlintTests
                 Assert.Contains("Summary of Warnings & Errors", bad);
                 Assert.Contains("WARNING   No uri element was found", bad);
                 Assert.Contains("ERROR     Minor version number 'x' from '1.x' is illegal", bad);
-                Assert.Contains("{bad.xml}/manifest/version[0]", bad);
+                Assert.Contains("{bad.xml}/manifest/version[1]", bad);
                 // Piped output carries no colour codes and wraps within 80 columns.
                 Assert.DoesNotContain("\x1b", output);
                 Assert.All(output.Split('\n'), line => Assert.True(line.TrimEnd('\r').Length <= 80, line));

@@ -18,11 +18,11 @@ namespace SdlintTests
 
         [Theory]
         [InlineData("<solutionID>Pane</solutionID><type>other</type><alias>Pane</alias>",
-            "at Node alias, required 'lcid' attribute is missing", "solution[0]/alias[0]")]
+            "at Node alias, required 'lcid' attribute is missing", "solution[1]/alias[1]")]
         [InlineData("<solutionID>Pane</solutionID><type>other</type><alias lcid=\"1033\">A</alias><alias lcid=\"1033\">B</alias>",
-            "Alias for lcid 1033 already specified as A; B is a duplicate", "solution[0]/alias[1]")]
+            "Alias for lcid 1033 already specified as A; B is a duplicate", "solution[1]/alias[2]")]
         [InlineData("<solutionID>Pane</solutionID><type>widget</type><alias lcid=\"*\">Pane</alias>",
-            "Enumerated property type has illegal value widget", "solution[0]/type[0]")]
+            "Enumerated property type has illegal value widget", "solution[1]/type[1]")]
         public void ReportsIllegalElementValuesAtTheirLocator(string solution, string error, string locator)
         {
             string output = ErrorsOf("<solution>" + solution + "</solution>");
@@ -36,7 +36,7 @@ namespace SdlintTests
             string output = ErrorsOf(Sdlint.Solution("other", "<file><type>COMAddin</type><version>1</version><filePath>Addin.dll</filePath>" +
                 "<PROGID>Addin.Connect</PROGID><application>Word</application><application>Visio</application></file>"));
             Assert.Contains("Application element value 'Visio' illegal.  Must be one of { Word, Excel }\n" +
-                "              {m.xml}/manifest/solution[0]/file[0]/application[1]", output);
+                "              {m.xml}/manifest/solution[1]/file[1]/application[2]", output);
         }
 
         [Theory]

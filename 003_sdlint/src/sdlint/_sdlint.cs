@@ -546,6 +546,7 @@ class _sdlint
             }
             catch
             {
+                fPassed = false;
                 m_cr.Error(sLocator, "Major version number '{0}' from '{1}' is illegal (format must be Major[.Minor]).", sMajor, sVersion);
             }
 
@@ -559,6 +560,7 @@ class _sdlint
             }
             catch
             {
+                fPassed = false;
                 m_cr.Error(sLocator, "Minor version number '{0}' from '{1}' is illegal (format must be Major[.Minor]).", sMinor, sVersion);
             }
 
@@ -584,9 +586,9 @@ class _sdlint
                 // Each name must be a whole path segment. It may follow any directories ending in
                 // '/' or '\', and it may be followed only by '.' or '\' and more text. The '.' in
                 // "com." and "lpt." is an unescaped regex wildcard, so it matches one character of
-                // any kind. "docs\nul.txt" and "a/com1" match, while "null" does not match because
-                // 'l' is not '.' or '\'.
-                Regex r = new Regex(@"^(.*[\\/]+)*"+sDOS+@"([\\\.]+.*)*$", RegexOptions.IgnoreCase);
+                // any kind. The '$' of "CLOCK$" is escaped, so it matches itself. "docs\nul.txt" and
+                // "a/com1" match, while "null" does not match because 'l' is not '.' or '\'.
+                Regex r = new Regex(@"^(.*[\\/]+)*"+sDOS.Replace("$", @"\$")+@"([\\\.]+.*)*$", RegexOptions.IgnoreCase);
                 if (r.IsMatch(sPath))
                 {
                     sError = sDOS;
@@ -1051,7 +1053,7 @@ class _sdlint
                 iStart += 8;
             }
 
-            if (cchTotal >= (iStart+2) && sPath.Substring(iStart+1,1)==":")
+            if (cchTotal >= (iStart+3) && sPath.Substring(iStart+1,1)==":")
                 if (sPath.Substring(iStart+2,1)==(fSlash?"/":"\\"))
                     iStart+=3;
 
@@ -1144,7 +1146,7 @@ class _sdlint
                    m_cr.Error(ps.SLocatorForProp("type"), "Files of type 'schema' can only appear under solutions of type 'schema'"); 
                 }
 
-                if ((string) m_ps.OLookupProp("uri") == _sOtherUrn)
+                if (((string) m_ps.OLookupProp("uri") ?? _sOtherUrn) == _sOtherUrn)
                 {
                   fResult = false;
                   m_cr.Error(ps.SLocatorForProp("type"), "Manifests with uri='{0}' cannot contain schema files", _sOtherUrn);
@@ -1632,7 +1634,7 @@ class _sdlint
         string sXpath = "";
 
         XmlNode nodeSib = node.PreviousSibling;
-        int cSib = 0;
+        int cSib = 1;
         while(nodeSib != null)
         {
             if (nodeSib.LocalName == node.LocalName && nodeSib.NamespaceURI == node.NamespaceURI)
@@ -1683,7 +1685,7 @@ class _sdlint
                     ps.AddProp(mna.m_sPropName, mna.m_mtt, psChild, mna.m_fMulti, mnfst.m_cr, sLocator);
                 }
                 else
-                    if (mna.ParseAndValidate(nodeChild, mnfst, sLocator))
+                    if (mna.Match(nodeChild) && mna.ParseAndValidate(nodeChild, mnfst, sLocator))
                         mna.ExecAndSave(nodeChild, mnfst, ps, sLocator);
             }
             else
@@ -1869,10 +1871,10 @@ _rgmnaManifest =new MNA[]{
     static public void ProcessFile(string sFile)
     {
         // Make absopath before recording for later use...
-        string sAbsFile = Path.GetFullPath(sFile);
-        // Files are compared by full path with case ignored. This stops cyclic manifestURL links
-        // from recursing without end. Relative links resolve against the current directory, not
-        // the linking manifest's folder.
+        string sAbsFile = sFile.IndexOf("://") > 1 ? sFile : Path.GetFullPath(sFile);
+        // Files are compared by full path, and URLs as given, with case ignored. This stops cyclic
+        // manifestURL links from recursing without end. Relative links resolve against the
+        // current directory, not the linking manifest's folder.
         if (plsProcessed == null) plsProcessed = new ArrayList();
 
         foreach (string se in plsProcessed)
@@ -1930,9 +1932,9 @@ _rgmnaManifest =new MNA[]{
         ConsoleEx.Initialize();
         int cArgsProcessed = 0;
         while (cArgsProcessed<args.Length)
-          if (args[cArgsProcessed][0] == '-')
+          if (args[cArgsProcessed].Length > 0 && args[cArgsProcessed][0] == '-')
           {
-          switch (args[cArgsProcessed][1])
+          switch (args[cArgsProcessed].Length > 1 ? args[cArgsProcessed][1] : '-')
           {
                 case 'i': fVerboseInfo = true; break;
                 case 'd': fDumpManifest = true; break;
