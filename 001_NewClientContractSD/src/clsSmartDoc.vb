@@ -404,6 +404,7 @@ Public Class clsSmartDoc
 
     Public Sub PopulateTextboxContent(ByVal ControlID As Integer, ByVal ApplicationName As String, ByVal LocaleID As Integer, ByVal Text As String, ByVal Xml As String, ByVal Target As Object, ByVal Props As Microsoft.Office.Interop.SmartTag.ISmartDocProperties, ByRef Value As String) Implements ISmartDocument.PopulateTextboxContent
         ' Set Yearly order guarantee to an ininitial value of 200K
+        Value = "200000"
         Props.Write("W", "200")
     End Sub
 

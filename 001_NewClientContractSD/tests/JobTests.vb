@@ -80,7 +80,7 @@ Public Class JobTests
         Dim Output As New StringWriter
         Dim Host As WordHost.WordHost = Open(Output)
         Host.Pane()
-        Assert.Contains("301 C_TYPE_TEXTBOX ""Minimum Yearly Order Amount""" & Output.NewLine & "    W=200", Output.ToString())
+        Assert.Contains("301 C_TYPE_TEXTBOX ""Minimum Yearly Order Amount""" & Output.NewLine & "    200000" & Output.NewLine & "    W=200", Output.ToString())
 
         Host.Run({"text", "301", "150000"})
         Assert.Equal({"150000", "104", "92"}, Terms(Host))
