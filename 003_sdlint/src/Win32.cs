@@ -61,20 +61,19 @@ public class Win32
 
 	public static bool FPunctFromStringType(char ch)
 	{
-		string Buffer = ch.ToString();
 		// Two bytes hold the one 16-bit type word returned for the single character passed; the
 		// buffer is freed in finally even if the call throws.
-		IntPtr bufHandle = System.Runtime.InteropServices.Marshal.AllocHGlobal(2);
+		IntPtr bufHandle = Marshal.AllocHGlobal(2);
 		try
 		{
-			int ret=Win32.GetStringTypeEx(1024,1,Buffer,1,bufHandle);
-			short iOut=System.Runtime.InteropServices.Marshal.ReadInt16(bufHandle);
+			Win32.GetStringTypeEx(1024,1,ch.ToString(),1,bufHandle);
+			short iOut=Marshal.ReadInt16(bufHandle);
 			// Only the 16 flag of that word decides the result; other bits are ignored.
-			return ((iOut&16)==16 ? true : false);
+			return (iOut&16)==16;
 		}
 		finally
 		{
-			System.Runtime.InteropServices.Marshal.FreeHGlobal(bufHandle);
+			Marshal.FreeHGlobal(bufHandle);
 		}
 	}
 }

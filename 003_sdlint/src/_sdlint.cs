@@ -1334,10 +1334,10 @@ class _sdlint
             // runFromServer=true, and must pass the local backslash directory rules.
             if (sPath != null)
             {
-                object oFileName = ps.OLookupProp("runFromServer");
+                object oRunFromServer = ps.OLookupProp("runFromServer");
 
                 // install path is oblivious to 'runFromServer'...
-                if (oFileName != null && ((bool)oFileName) == true)
+                if (oRunFromServer != null && ((bool)oRunFromServer) == true)
                 {
                     m_cr.Error(ps.SLocatorForProp("installPath"), "When 'runFromServer' is specified, 'installPath' MUST NOT be present");
                     fResult = false;
@@ -1428,7 +1428,7 @@ class _sdlint
 
             public bool AddProp(string sName, MNA.MTT mtt, object o, bool fMulti, CR cr, string sLocator)
             {
-                MP mpvNew = new MP();
+                MP mpNew = new MP();
                 bool fFound = false;
 
                 // A single-valued property keeps its value directly in mpv.oValue. A multi-valued
@@ -1436,14 +1436,14 @@ class _sdlint
                 // locator. Readers of a multi property must cast the lookup result to ArrayList,
                 // not to the element type. A second add of a single-valued name reports a
                 // duplicate and keeps the first value.
-                if(!(fFound = FLookupProp(sName, ref mpvNew)) && !fMulti)
+                if(!(fFound = FLookupProp(sName, ref mpNew)) && !fMulti)
                 {
-                    mpvNew.mtt = mtt;
-                    mpvNew.sPropName = sName;
-                    mpvNew.mpv.sLocator = sLocator;
-                    mpvNew.mpv.oValue = o;
-                    mpvNew.fMulti = fMulti;
-                    m_plmpProps.Add(mpvNew);
+                    mpNew.mtt = mtt;
+                    mpNew.sPropName = sName;
+                    mpNew.mpv.sLocator = sLocator;
+                    mpNew.mpv.oValue = o;
+                    mpNew.fMulti = fMulti;
+                    m_plmpProps.Add(mpNew);
                     return true;
                 }
                 else
@@ -1455,31 +1455,31 @@ class _sdlint
                   }
                   else
                   {
-                    ArrayList plmpNew = null;
+                    ArrayList plmpvNew = null;
                     if (fFound) 
-                        plmpNew = (ArrayList) mpvNew.mpv.oValue;
+                        plmpvNew = (ArrayList) mpNew.mpv.oValue;
                     else
                     {
-                        mpvNew.mtt = mtt;
-                        mpvNew.sPropName = sName;
-                        mpvNew.fMulti = fMulti;
+                        mpNew.mtt = mtt;
+                        mpNew.sPropName = sName;
+                        mpNew.fMulti = fMulti;
                     }
 
-                    if (plmpNew == null)
-                       plmpNew = new ArrayList();
+                    if (plmpvNew == null)
+                       plmpvNew = new ArrayList();
 
-                    MPV mpvNew2 = new MPV();
-                    mpvNew2.oValue = o;
-                    mpvNew2.sLocator = sLocator;
-                    plmpNew.Add(mpvNew2);
-                    // MP is a struct, so mpvNew is a copy of the stored entry. When the name
+                    MPV mpvNew = new MPV();
+                    mpvNew.oValue = o;
+                    mpvNew.sLocator = sLocator;
+                    plmpvNew.Add(mpvNew);
+                    // MP is a struct, so mpNew is a copy of the stored entry. When the name
                     // already exists, the ArrayList is shared by reference, and appending to it
                     // updates the stored property. When the name is new, the struct is filled here
                     // and appended to m_plmpProps below.
-                    mpvNew.mpv.oValue = plmpNew;
+                    mpNew.mpv.oValue = plmpvNew;
 
                     if (!fFound)
-                      m_plmpProps.Add(mpvNew);
+                      m_plmpProps.Add(mpNew);
 
                     return true;
                   }
@@ -1490,10 +1490,7 @@ class _sdlint
             {
                 foreach (MP mp in m_plmpProps)
                     if (String.Compare(mp.sPropName, sName)==0)
-                    {
-                        MPV mpv = mp.mpv;
-                        return mpv.oValue;
-                    }
+                        return mp.mpv.oValue;
                 return null;
             }
 
@@ -1501,10 +1498,7 @@ class _sdlint
             {
                 foreach (MP mp in m_plmpProps)
                     if (String.Compare(mp.sPropName, sName) == 0)
-                    {
-                        MPV mpv = mp.mpv;
-                        return mpv.sLocator;
-                    }
+                        return mp.mpv.sLocator;
                 return null;
             }
             public bool FLookupProp(string sName, ref MP mpOut)
@@ -1524,9 +1518,8 @@ class _sdlint
             }
             public void Print(int nLevel)
             {
-                foreach (object plmp in m_plmpProps)
+                foreach (MP mp in m_plmpProps)
                 {
-                    MP mp = (MP)plmp;
                     object o = mp.mpv.oValue;
 
                     int nCount = 1;
@@ -1631,8 +1624,6 @@ class _sdlint
     // -> Begin common helper fns
     public string SBuildXpathForNode(XmlNode node)
     {
-        string sXpath = "";
-
         XmlNode nodeSib = node.PreviousSibling;
         int cSib = 1;
         while(nodeSib != null)
@@ -1643,9 +1634,7 @@ class _sdlint
             nodeSib = nodeSib.PreviousSibling;
         }
 
-        sXpath = String.Format(@"/{0}[{1}]", node.Name, cSib);
-
-        return sXpath;
+        return String.Format(@"/{0}[{1}]", node.Name, cSib);
     }
 
     public bool FProcessGenericNode(MNA[] rgmna, XmlNode nodeManifest, Manifest mnfst, Manifest.PS ps, string sLocatorParent)
