@@ -80,7 +80,7 @@ Public Class clsSmartDoc
     Public ReadOnly Property SmartDocXmlTypeCount() As Integer Implements ISmartDocument.SmartDocXmlTypeCount
         Get
             'The number of schemas this Smart Document supports
-            SmartDocXmlTypeCount = 5
+            SmartDocXmlTypeCount = cTYPES
         End Get
     End Property
 
@@ -90,15 +90,15 @@ Public Class clsSmartDoc
         Get
             Select Case XMLTypeID
                 Case 1
-                    SmartDocXmlTypeName = "schemas.example.com/microsoft/demos/office11/contoso/pharmacontract#titlePage"
+                    SmartDocXmlTypeName = cTITLE
                 Case 2
-                    SmartDocXmlTypeName = "schemas.example.com/microsoft/demos/office11/contoso/pharmacontract#articles"
+                    SmartDocXmlTypeName = cARTICLES
                 Case 3
-                    SmartDocXmlTypeName = "schemas.example.com/microsoft/demos/office11/contoso/pharmacontract#section"
+                    SmartDocXmlTypeName = cSECTION
                 Case 4
-                    SmartDocXmlTypeName = "schemas.example.com/microsoft/demos/office11/contoso/pharmacontract#orderGuarantee"
+                    SmartDocXmlTypeName = cGUARANTEE
                 Case 5
-                    SmartDocXmlTypeName = "schemas.example.com/microsoft/demos/office11/contoso/pharmacontract#contract"
+                    SmartDocXmlTypeName = cCONTRACT
             End Select
         End Get
     End Property
@@ -132,19 +132,19 @@ Public Class clsSmartDoc
             ' Based on the XMLTypeName argument, return the number of controls
             Select Case XMLTypeName
                 'Customer Name Combobox in the Title Page Smart Document Pane
-                Case "schemas.example.com/microsoft/demos/office11/contoso/pharmacontract#titlePage"
+                Case cTITLE
                     ControlCount = 1
                 'Article Library Combobox and Article doc fragment
-                Case "schemas.example.com/microsoft/demos/office11/contoso/pharmacontract#articles"
+                Case cARTICLES
                     ControlCount = 2
                 'General Definitions and Industry Definitions Comboboxes
-                Case "schemas.example.com/microsoft/demos/office11/contoso/pharmacontract#section"
+                Case cSECTION
                     ControlCount = 2
                 'Order Guarantee & Discount Calculated based on Tiered Amount
-                Case "schemas.example.com/microsoft/demos/office11/contoso/pharmacontract#orderGuarantee"
+                Case cGUARANTEE
                     ControlCount = 1
                 'Contract Guide
-                Case "schemas.example.com/microsoft/demos/office11/contoso/pharmacontract#contract"
+                Case cCONTRACT
                     ControlCount = 3
                 Case Else
                     'Do nothing
@@ -163,16 +163,16 @@ Public Class clsSmartDoc
             'For controls on this Smart Document
             'Return an identifier that is unique across all schemas, including by combining schema and index values.
             Select Case XMLTypeName
-                Case "schemas.example.com/microsoft/demos/office11/contoso/pharmacontract#titlePage"
+                Case cTITLE
                     ControlID = ControlIndex  '1
-                Case "schemas.example.com/microsoft/demos/office11/contoso/pharmacontract#articles"
+                Case cARTICLES
                     ControlID = ControlIndex + 100 '101 & 102
-                Case "schemas.example.com/microsoft/demos/office11/contoso/pharmacontract#section"
+                Case cSECTION
                     ControlID = ControlIndex + 200 '201 & 202
-                Case "schemas.example.com/microsoft/demos/office11/contoso/pharmacontract#orderGuarantee"
+                Case cGUARANTEE
                     '301
                     ControlID = ControlIndex + 300
-                Case "schemas.example.com/microsoft/demos/office11/contoso/pharmacontract#contract"
+                Case cCONTRACT
                     'New contract term fields added to contract schema
                     '401 (empty text), 402 (How To), and 403 (Update Discount button)
                     ControlID = ControlIndex + 400
@@ -247,11 +247,11 @@ Public Class clsSmartDoc
                 If rng1.XMLNodes.Item(1).BaseName = "section" Then
                     'Only display these on the appropriate SDs
                     If Not (rng1.XMLNodes.Item(1).SelectSingleNode("descendant::c:definitions[@TypeID='general']", _
-                                                                    "xmlns:c='schemas.example.com/microsoft/demos/office11/contoso/pharmacontract'", True) Is Nothing) Then
+                                                                    cXMLNS, True) Is Nothing) Then
                         optFirstLevel = "Select General Definitions"
                         'Enable only on definitions that are tagged as General Definitions
                     ElseIf Not (rng1.XMLNodes.Item(1).SelectSingleNode("descendant::c:definitions[@TypeID='industry']", _
-                                                                         "xmlns:c='schemas.example.com/microsoft/demos/office11/contoso/pharmacontract'", True) Is Nothing) Then
+                                                                         cXMLNS, True) Is Nothing) Then
                         optIndustry = "Select Industry Definitions"
                         'Enabled only on definitions that are tagged as Industry Definitions
                     End If
@@ -283,10 +283,10 @@ Public Class clsSmartDoc
                     'Find "discount" tag in the document. If it is not empty, then perform the calculation. Else
                     ' hide the button
                     If Not (rng1.Document.SelectSingleNode("//c:discount", _
-                                                            "xmlns:c='schemas.example.com/microsoft/demos/office11/contoso/pharmacontract'", True) Is Nothing) Then
+                                                            cXMLNS, True) Is Nothing) Then
                         ' When the discount node exists but its text is empty, no caption is
                         ' assigned and the property returns Nothing.
-                        If rng1.Document.SelectSingleNode("//c:discount", "xmlns:c='schemas.example.com/microsoft/demos/office11/contoso/pharmacontract'", True).Range.Text <> "" Then
+                        If rng1.Document.SelectSingleNode("//c:discount", cXMLNS, True).Range.Text <> "" Then
                             ControlCaptionFromID = "Submit Changes to Database"
                         End If
                     Else
@@ -438,8 +438,7 @@ Public Class clsSmartDoc
                         rng1 = Target
                         ' Insert the doc from the library into the document
                         xmlNode1 = rng1.Document.SelectSingleNode("//c:articles", _
-                                                                    "xmlns:c='schemas.example.com/microsoft/demos/office11/contoso/pharmacontract'", True).ChildNodes.Add("article", _
-                                                                                                                                                     "schemas.example.com/microsoft/demos/office11/contoso/pharmacontract")
+                                                                    cXMLNS, True).ChildNodes.Add("article", cNAMESPACE)
                         xmlNode1.Range.InsertXML(oXMLArticles_update.OuterXml)
                         ' Clearing the name makes a second click insert nothing until another
                         ' article is picked in control 101.
@@ -458,13 +457,13 @@ Public Class clsSmartDoc
                     ' minus it. Example: discount text "92" gives 8. Empty or non-numeric text
                     ' throws into the catch.
                     discountPct = (100 - CInt(rng1.Document.SelectSingleNode("//c:discount", _
-                                                "xmlns:c='schemas.example.com/microsoft/demos/office11/contoso/pharmacontract'", True).Range.Text))
+                                                cXMLNS, True).Range.Text))
 
                     For i = 0 To customers.Count - 1
                         ' This reads as (a = b) = True, so it is a plain comparison of the list
                         ' item's text with the client name in the document. The first match wins.
                         If (customers.Item(i).ToString() = rng1.Document.SelectSingleNode("//c:client/c:name", _
-                                                                                            "xmlns:c='schemas.example.com/microsoft/demos/office11/contoso/pharmacontract'", True).Range.Text = True) _
+                                                                                            cXMLNS, True).Range.Text = True) _
                                                                                             Then
                             customerID = i
                             Exit For
@@ -522,12 +521,12 @@ Public Class clsSmartDoc
                     Try
                         'Update every client node in the document
                         xmlNodes1 = rng1.Document.SelectNodes("//c:client", _
-                                                            "xmlns:c='schemas.example.com/microsoft/demos/office11/contoso/pharmacontract'", True)
+                                                            cXMLNS, True)
                         ' Word XMLNodes collections are 1-based.
                         For i = 1 To xmlNodes1.Count
                             'Attributes reference (name,customerID,typeID)
                             xmlNodes1.Item(i).SelectSingleNode("c:name", _
-                                                                "xmlns:c='schemas.example.com/microsoft/demos/office11/contoso/pharmacontract'", True).Range.Text = customers.Item(j).customername
+                                                                cXMLNS, True).Range.Text = customers.Item(j).customername
                             ' This writes the customer ID into whichever attribute comes first on
                             ' the client node, so attribute order in the document decides which
                             ' one changes.
@@ -536,27 +535,27 @@ Public Class clsSmartDoc
                             ' child. There, address, city, state and zip must all exist, or the
                             ' call throws and the remaining client nodes are left unchanged.
                             If Not (xmlNodes1.Item(i).SelectSingleNode("c:address", _
-                                                                        "xmlns:c='schemas.example.com/microsoft/demos/office11/contoso/pharmacontract'", True) Is Nothing) Then
+                                                                        cXMLNS, True) Is Nothing) Then
                                 If Not (xmlNodes1.Item(i).SelectSingleNode("c:address/c:stateFullName", _
-                                                                           "xmlns:c='schemas.example.com/microsoft/demos/office11/contoso/pharmacontract'", True) Is Nothing) Then
+                                                                           cXMLNS, True) Is Nothing) Then
                                     ' Only the code "WA" gets a full state name; every other code
                                     ' gets "Somewhere Else".
                                     If (customers.Item(j).state = "WA") Then
                                         xmlNodes1.Item(i).SelectSingleNode("c:address/c:stateFullName", _
-                                                                            "xmlns:c='schemas.example.com/microsoft/demos/office11/contoso/pharmacontract'", True).Range.Text = "Washington"
+                                                                            cXMLNS, True).Range.Text = "Washington"
                                     Else
                                         xmlNodes1.Item(i).SelectSingleNode("c:address/c:stateFullName", _
-                                                                              "xmlns:c='schemas.example.com/microsoft/demos/office11/contoso/pharmacontract'", True).Range.Text = "Somewhere Else"
+                                                                              cXMLNS, True).Range.Text = "Somewhere Else"
                                     End If
                                 End If
                                 xmlNodes1.Item(i).SelectSingleNode("c:address/c:address", _
-                                                                    "xmlns:c='schemas.example.com/microsoft/demos/office11/contoso/pharmacontract'", True).Range.Text = customers.Item(j).address
+                                                                    cXMLNS, True).Range.Text = customers.Item(j).address
                                 xmlNodes1.Item(i).SelectSingleNode("c:address/c:city", _
-                                                                    "xmlns:c='schemas.example.com/microsoft/demos/office11/contoso/pharmacontract'", True).Range.Text = customers.Item(j).city
+                                                                    cXMLNS, True).Range.Text = customers.Item(j).city
                                 xmlNodes1.Item(i).SelectSingleNode("c:address/c:state", _
-                                                                    "xmlns:c='schemas.example.com/microsoft/demos/office11/contoso/pharmacontract'", True).Range.Text = customers.Item(j).state
+                                                                    cXMLNS, True).Range.Text = customers.Item(j).state
                                 xmlNodes1.Item(i).SelectSingleNode("c:address/c:zip", _
-                                                                    "xmlns:c='schemas.example.com/microsoft/demos/office11/contoso/pharmacontract'", True).Range.Text = customers.Item(j).zipcode
+                                                                    cXMLNS, True).Range.Text = customers.Item(j).zipcode
                             End If
                         Next
                     Catch ex As Exception
@@ -589,7 +588,7 @@ Public Class clsSmartDoc
                     'Go to beginning of the selected tag. Then move right after the tag to add
                     'This prevents the new text from being appended to the last item in the structured tag
                     rng1.XMLNodes.Item(1).SelectSingleNode("ancestor-or-self::c:section/descendant::c:definitions", _
-                                                            "xmlns:c='schemas.example.com/microsoft/demos/office11/contoso/pharmacontract'", True).Range.Select()
+                                                            cXMLNS, True).Range.Select()
                     ' This moves the user's own cursor in the document, not a private range.
                     sel = rng1.Application.Selection
                     sel.MoveRight()
@@ -599,12 +598,11 @@ Public Class clsSmartDoc
                     ' SelectSingleNode returns Nothing and this throws. The second message in the
                     ' catch covers that case.
                     xmlNode1 = rng1.XMLNodes.Item(1).SelectSingleNode("ancestor-or-self::c:section/descendant::c:definitions", _
-                                                            "xmlns:c='schemas.example.com/microsoft/demos/office11/contoso/pharmacontract'", True).ChildNodes.Add("term", _
-                                                                                                                                                     "schemas.example.com/microsoft/demos/office11/contoso/pharmacontract")
-                    xmlNode1.ChildNodes.Add("name", "schemas.example.com/microsoft/demos/office11/contoso/pharmacontract").Range.Text = Value
+                                                            cXMLNS, True).ChildNodes.Add("term", cNAMESPACE)
+                    xmlNode1.ChildNodes.Add("name", cNAMESPACE).Range.Text = Value
                     ' The leading space separates the definition from the term name. The text is
                     ' taken from the first term whose name matches Value exactly.
-                    xmlNode1.ChildNodes.Add("definition", "schemas.example.com/microsoft/demos/office11/contoso/pharmacontract").Range.Text = " " & _
+                    xmlNode1.ChildNodes.Add("definition", cNAMESPACE).Range.Text = " " & _
                                             oXMLDefinitions.SelectSingleNode("//term/name[text()='" & Value & "']/../definition").InnerText
                 Catch ex As Exception
                     MsgBox(ex.ToString(), , )
@@ -671,19 +669,19 @@ Public Class clsSmartDoc
                         ' not just the first. If the range is not inside one, xmlNode1 is Nothing
                         ' and the next call throws into the catch.
                         xmlNode1 = rng1.XMLNodes.Item(1).SelectSingleNode("ancestor-or-self::c:orderGuarantee", _
-                                                                    "xmlns:c='schemas.example.com/microsoft/demos/office11/contoso/pharmacontract'", True)
+                                                                    cXMLNS, True)
                         xmlNodes1 = xmlNode1.SelectNodes("descendant::c:minOrderAmount", _
-                                                                    "xmlns:c='schemas.example.com/microsoft/demos/office11/contoso/pharmacontract'", True)
+                                                                    cXMLNS, True)
                         For i = 1 To xmlNodes1.Count
                             xmlNodes1.Item(i).Range.Text = newPrice
                         Next
                         xmlNodes1 = xmlNode1.SelectNodes("descendant::c:penaltyAmnt", _
-                                                                    "xmlns:c='schemas.example.com/microsoft/demos/office11/contoso/pharmacontract'", True)
+                                                                    cXMLNS, True)
                         For i = 1 To xmlNodes1.Count
                             xmlNodes1.Item(i).Range.Text = k
                         Next
                         xmlNodes1 = xmlNode1.SelectNodes("descendant::c:discount", _
-                                                                    "xmlns:c='schemas.example.com/microsoft/demos/office11/contoso/pharmacontract'", True)
+                                                                    cXMLNS, True)
                         For i = 1 To xmlNodes1.Count
                             xmlNodes1.Item(i).Range.Text = j
                         Next
@@ -735,13 +733,13 @@ Public Class clsSmartDoc
                 ' the schema accepted.
                 If OldXMLNode.ValidationStatus = Microsoft.Office.Interop.Word.WdXMLValidationStatus.wdXMLValidationStatusOK Then
 
-                    If Not (OldXMLNode.ParentNode.SelectSingleNode("c:monthNum", "xmlns:c='schemas.example.com/microsoft/demos/office11/contoso/pharmacontract'", True) Is Nothing) Then
+                    If Not (OldXMLNode.ParentNode.SelectSingleNode("c:monthNum", cXMLNS, True) Is Nothing) Then
 
                         'If the first validation succeeded, then check the validity
                         'of the day number based on the month number
                         bOK = False
                         ' DayValue holds the monthNum text, not the day.
-                        DayValue = OldXMLNode.ParentNode.SelectSingleNode("c:monthNum", "xmlns:c='schemas.example.com/microsoft/demos/office11/contoso/pharmacontract'", True).Range.Text
+                        DayValue = OldXMLNode.ParentNode.SelectSingleNode("c:monthNum", cXMLNS, True).Range.Text
                         ' Months are matched as exact strings, so text like "09" or " 4" falls to
                         ' Case Else and is not checked. Months with 31 days are not checked here
                         ' either.
