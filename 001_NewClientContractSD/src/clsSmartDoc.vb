@@ -231,9 +231,6 @@ Public Class clsSmartDoc
     Public ReadOnly Property ControlCaptionFromID(ByVal ControlID As Integer, ByVal ApplicationName As String, ByVal LocaleID As Integer, ByVal Text As String, ByVal Xml As String, ByVal Target As Object) As String Implements ISmartDocument.ControlCaptionFromID
         Get
 
-            Dim captionText As String = ""
-            Dim xmlNode1 As Microsoft.Office.Interop.Word.XMLNode
-            Dim xmlNodes1 As Microsoft.Office.Interop.Word.XMLNodes
             Dim rng1 As Microsoft.Office.Interop.Word.Range
             Dim optFirstLevel As String = "" 'Where the salesperson wants to add addtional "defined" terms
             Dim optIndustry As String = ""
@@ -297,8 +294,6 @@ Public Class clsSmartDoc
             End Select
 
             rng1 = Nothing
-            xmlNodes1 = Nothing
-            xmlNode1 = Nothing
         End Get
     End Property
 
@@ -314,8 +309,6 @@ Public Class clsSmartDoc
     Public Sub PopulateDocumentFragment(ByVal ControlID As Integer, ByVal ApplicationName As String, ByVal LocaleID As Integer, ByVal Text As String, ByVal Xml As String, ByVal Target As Object, ByVal Props As Microsoft.Office.Interop.SmartTag.ISmartDocProperties, ByRef DocumentFragment As String) Implements ISmartDocument.PopulateDocumentFragment
         ' This function populates the Word Document Fragment to enable the user preview of the staic content
         ' The static doc frag is derived from the article library
-        Dim oXMLArticlesDocFrag As XmlDocument
-
         Select Case ControlID
             Case 102
                 'User clicks on Doc Frag to exapnd a list of Articles
@@ -331,7 +324,6 @@ Public Class clsSmartDoc
             Case Else
                 'Nothing at the moment
         End Select
-        oXMLArticlesDocFrag = Nothing
 
     End Sub
 
@@ -417,14 +409,13 @@ Public Class clsSmartDoc
     Public Sub InvokeControl(ByVal ControlID As Integer, ByVal ApplicationName As String, ByVal Target As Object, ByVal Text As String, ByVal Xml As String, ByVal LocaleID As Integer) Implements ISmartDocument.InvokeControl
         ' Handle button click events
         Dim oXMLArticles_update As New XmlDocument
-        Dim strArticleDocFragName2 As String
-        Dim i As Integer, j As Integer
+        Dim strArticleFile As String
+        Dim i As Integer
         Dim xmlNode1 As Microsoft.Office.Interop.Word.XMLNode
         Dim rng1 As Microsoft.Office.Interop.Word.Range
         Dim discountPct As Integer  'Stores the Max allowable discount % for the selected customer
         Dim customerID As Integer = -1
         i = -1
-        j = 0
         Select Case ControlID
             Case 102
                 'User clicks on Submit Changes, the predefined article is added to the document
@@ -433,8 +424,8 @@ Public Class clsSmartDoc
                     If strArticleDocFragName.Length > 0 Then
                         ' Insertion loads the full article file (name & ".xml"), while the preview
                         ' uses the "_sm.xml" file for the same name.
-                        strArticleDocFragName2 = oXMLArticles.SelectSingleNode("//name[text()='" & strArticleDocFragName & "']/../location").InnerText & strArticleDocFragName & ".xml"
-                        oXMLArticles_update.Load(strArticleDocFragName2)
+                        strArticleFile = oXMLArticles.SelectSingleNode("//name[text()='" & strArticleDocFragName & "']/../location").InnerText & strArticleDocFragName & ".xml"
+                        oXMLArticles_update.Load(strArticleFile)
                         rng1 = Target
                         ' Insert the doc from the library into the document
                         xmlNode1 = rng1.Document.SelectSingleNode("//c:articles", _
@@ -716,7 +707,7 @@ Public Class clsSmartDoc
         ' This function validates the day number against the month
         ' when the selection leaves a dayNum node
         Dim bOK As Boolean
-        Dim DayValue As String
+        Dim MonthValue As String
         ' OldXMLNode is Nothing when the selection arrives from outside any XML node, so there is
         ' nothing to check.
         If OldXMLNode Is Nothing Then
@@ -738,12 +729,11 @@ Public Class clsSmartDoc
                         'If the first validation succeeded, then check the validity
                         'of the day number based on the month number
                         bOK = False
-                        ' DayValue holds the monthNum text, not the day.
-                        DayValue = OldXMLNode.ParentNode.SelectSingleNode("c:monthNum", cXMLNS, True).Range.Text
+                        MonthValue = OldXMLNode.ParentNode.SelectSingleNode("c:monthNum", cXMLNS, True).Range.Text
                         ' Months are matched as exact strings, so text like "09" or " 4" falls to
                         ' Case Else and is not checked. Months with 31 days are not checked here
                         ' either.
-                        Select Case DayValue
+                        Select Case MonthValue
                             Case "9", "4", "6", "11"
                                 If (CInt(OldXMLNode.Range.Text) > 30) Then
                                     ' bOK is False, so Word does not clear this error by itself;
